@@ -1,4 +1,7 @@
 Imports System.ComponentModel.Composition.Hosting
+Imports System.IO
+Imports System.Net
+Imports System.Net.Sockets
 Imports SFDL.ClicknLoad.tinyupload.com
 Imports SFDL.PluginInterfaces
 Imports Xunit
@@ -29,5 +32,27 @@ Public Class PluginTests
 	<Fact>
 	Public Sub HasNoSettings()
 		Assert.False(plugin.HasSettings())
+	End Sub
+
+	<Fact>
+	Public Sub DownloadSFDLSavesTheServedFileThroughTheStandIn()
+		Dim folder As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())).FullName
+		File.WriteAllText(Path.Combine(folder, "101.sfdl"), "<SFDLFile>one</SFDLFile>")
+		File.WriteAllText(Path.Combine(folder, "202.sfdl"), "<SFDLFile>two</SFDLFile>")
+		Dim free As New TcpListener(IPAddress.Loopback, 0)
+		free.Start()
+		Dim port As Integer = CType(free.LocalEndpoint, IPEndPoint).Port
+		free.Stop()
+		Dim exe As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "tinyupload.exe")
+		Dim standIn As Process = Process.Start(New ProcessStartInfo("mono", String.Format("""{0}"" ""{1}"" {2}", exe, folder, port)) With {.UseShellExecute = False, .RedirectStandardOutput = True})
+		Try
+			standIn.StandardOutput.ReadLine()
+			WebRequest.DefaultWebProxy = New WebProxy("localhost", port)
+			Assert.Equal("<SFDLFile>one</SFDLFile>", File.ReadAllText(plugin.DownloadSFDL("http://s000.tinyupload.com/?file_id=101")))
+			Assert.Equal("<SFDLFile>two</SFDLFile>", File.ReadAllText(plugin.DownloadSFDL("tinyupload.com/?file_id=202")))
+			Assert.Equal("", plugin.DownloadSFDL("http://tinyupload.com/?file_id=303"))
+		Finally
+			standIn.Kill()
+		End Try
 	End Sub
 End Class
