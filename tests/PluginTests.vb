@@ -53,6 +53,7 @@ Public Class PluginTests
 			Assert.Equal("", plugin.DownloadSFDL("http://tinyupload.com/?file_id=303"))
 		Finally
 			standIn.Kill()
+			Directory.Delete(folder, True)
 		End Try
 	End Sub
 End Class
