@@ -17,15 +17,16 @@ Public Class CnL_tinyupload
 		' Each call uses a new cookie container, so no cookies are shared with the download
 		' request.
 		Dim cc As New CookieContainer()
-		If Not url.StartsWith("http://") Then
+		If Not url.StartsWith("http://") AndAlso Not url.StartsWith("https://") Then
 			url = "http://" & url
 		End If
 		Dim request As HttpWebRequest = WebRequest.Create(url)
 		request.CookieContainer = cc
-		Dim response As HttpWebResponse = request.GetResponse()
-		Dim sr As StreamReader = New StreamReader(response.GetResponseStream())
-		Dim myHtml As String = sr.ReadToEnd()
-		response.Close()
+		Dim myHtml As String
+		Using response As HttpWebResponse = request.GetResponse()
+			Dim sr As StreamReader = New StreamReader(response.GetResponseStream())
+			myHtml = sr.ReadToEnd()
+		End Using
 		Return myHtml
 	End Function
 
@@ -111,8 +112,8 @@ Public Class CnL_tinyupload
 		Dim _tid As String = String.Empty
 		Dim _hostID As String = String.Empty
 
-		Dim outStream As FileStream
-		Dim response As HttpWebResponse
+		Dim outStream As FileStream = Nothing
+		Dim response As HttpWebResponse = Nothing
 		Dim request As HttpWebRequest
 
 		Dim cc As New CookieContainer()
@@ -125,9 +126,9 @@ Public Class CnL_tinyupload
 			_tid = GetTID(_web_response)
 			_hostID = GetHostID(_url)
 
-			Debug.WriteLine("FileID: {0}", _fileID)
-			Debug.WriteLine("TID: {0}", _tid)
-			Debug.WriteLine("HostID: {0}", _hostID)
+			Debug.WriteLine("FileID: " + _fileID)
+			Debug.WriteLine("TID: " + _tid)
+			Debug.WriteLine("HostID: " + _hostID)
 
 			_web_url = String.Format("http://{0}/download.php?file_id={1}&t={2}", _hostID, _fileID, _tid)
 
@@ -153,8 +154,11 @@ Public Class CnL_tinyupload
 			response.Close()
 			sfdl_file_path = _temp_file
 		Catch ex As Exception
-			Debug.WriteLine("Error: {0}", ex.Message)
+			Debug.WriteLine("Error: " + ex.Message)
 			sfdl_file_path = ""
+		Finally
+			If outStream IsNot Nothing Then outStream.Close()
+			If response IsNot Nothing Then response.Close()
 		End Try
 
 		Return sfdl_file_path
